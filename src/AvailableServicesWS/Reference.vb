@@ -193,4 +193,10 @@ Namespace AvailableServicesWS
         End Property
     End Class
     
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.0.30319.34209")>  _
+    Public Delegate Sub NominatimCompletedEventHandler(ByVal sender As Object, ByVal e As NominatimCompletedEventArgs)
+    
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.0.30319.34209")>  _
+    Public Delegate Sub CountryByXYCompletedEventHandler(ByVal sender As Object, ByVal e As CountryByXYCompletedEventArgs)
+    
 End Namespace
