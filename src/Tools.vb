@@ -101,7 +101,7 @@ Module Tools
     Dim lc_Result As String = lo_SB.ToString
     ' Drops the line break left by the last AppendLine. With nothing appended the length would be
     ' negative and Substring would throw.
-    lc_Result = lc_Result.Substring(0, lc_Result.Length - vbCrLf.Length)
+    lc_Result = lc_Result.Substring(0, lc_Result.Length - Environment.NewLine.Length)
     Return lc_Result
   End Function
 
