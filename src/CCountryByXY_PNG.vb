@@ -141,7 +141,6 @@ Public Class CCountryByXY_PNG
           SyncLock _Lock(l_I)
             If _PixelYX(l_I) Is Nothing Then
               Dim l_P As New CPng(_Png(l_I))
-              _PixelYX(l_I) = l_P.PixelYX
               _WidthMinus1(l_I) = l_P.PixelYX(0).Length - 1
               _HeightMinus1(l_I) = l_P.PixelYX.Length - 1
               ' Pixels per coordinate unit. For example, 3600 px across X1=10..X2=20 gives 360,
@@ -160,6 +159,8 @@ Public Class CCountryByXY_PNG
                 l_Ys(l_K) = _Y2(l_I) - l_K * (_Y2(l_I) - _Y1(l_I)) / l_P.PixelYX.Length
               Next l_K
               _Ys(l_I) = l_Ys
+              ' Published last, so a thread that sees the pixels also sees the factors and edges.
+              Threading.Volatile.Write(_PixelYX(l_I), l_P.PixelYX)
             End If
           End SyncLock
         End If
@@ -257,5 +258,6 @@ Public Class CPng
     Next l_K
     i_Bmp.UnlockBits(i_BmpDate)
     i_Bmp.Save(fc_Cesta)
+    i_Bmp.Dispose()
   End Sub
 End Class

@@ -13,7 +13,7 @@ Public Module MEncryption
     ''' </summary>
     Private _Rnd As New Random(DateTime.Now.Ticks Mod 1000000000) ' Used in RsaSelfTest and RandomString.
 
-    Const _RsaKeySize As Integer = 1024
+    Const _RsaKeySize As Integer = 2048
 
     Public Function RijndaelGenerateRandomKey() As Byte()
         _Rijndael.GenerateKey()
@@ -109,7 +109,7 @@ Public Module MEncryption
     End Function
 
 
-    ' RSA: Generates 1024-bit key (=128+16 B).
+    ' RSA: Generates 2048-bit key (=256+16 B).
     Public Sub RsaGenerateRandomKeys(ByRef fo_PublicKey() As Byte, ByRef fo_PrivateKey() As Byte)
         Dim lo_RSACryptoServiceProvider As New RSACryptoServiceProvider(_RsaKeySize)
         ' Both keys are CSP blobs, which the other Rsa methods import. Only the private blob
@@ -119,17 +119,17 @@ Public Module MEncryption
     End Sub
 
     ' RSA: Encrypts the fo_Data by public key fo_PublicKey.
-    ' With 1024bit keys, the length of input data must not exceed 117 B and the length of output data is 128 B.
+    ' With 2048bit keys, the length of input data must not exceed 245 B and the length of output data is 256 B.
     Public Function RsaEncrypt(ByVal fo_Data() As Byte, ByVal fo_PublicKey() As Byte) As Byte()
         Dim lo_RSACryptoServiceProvider As New RSACryptoServiceProvider()
         lo_RSACryptoServiceProvider.ImportCspBlob(fo_PublicKey)
-        ' False selects PKCS#1 v1.5 padding, which takes 11 bytes. That leaves 128 - 11 = 117
+        ' False selects PKCS#1 v1.5 padding, which takes 11 bytes. That leaves 256 - 11 = 245
         ' bytes of input.
         Return lo_RSACryptoServiceProvider.Encrypt(fo_Data, False)
     End Function
 
     ' RSA: Decrypts the fo_Data by private key fo_PrivateKey.
-    ' With 1024bit keys, the length of input data is 128 B while the length of the output data is at most 117 B.
+    ' With 2048bit keys, the length of input data is 256 B while the length of the output data is at most 245 B.
     Public Function RsaDecrypt(ByVal fo_Data() As Byte, ByVal fo_PrivateKey() As Byte) As Byte()
         Dim lo_RSACryptoServiceProvider As New RSACryptoServiceProvider()
         lo_RSACryptoServiceProvider.ImportCspBlob(fo_PrivateKey)
@@ -137,7 +137,7 @@ Public Module MEncryption
     End Function
 
     ' RSA: Creates a digital signature of fo_Data with private key fo_PrivateKey.
-    ' Signature is 1024 bit long (with 1024-bit keys).
+    ' Signature is 2048 bit long (with 2048-bit keys).
     Public Function RsaSign(ByVal fo_Data() As Byte, ByVal fo_PrivateKey() As Byte) As Byte()
         Dim lo_RSACryptoServiceProvider As New RSACryptoServiceProvider()
         lo_RSACryptoServiceProvider.ImportCspBlob(fo_PrivateKey)
@@ -164,7 +164,7 @@ Public Module MEncryption
 
         ' RSA ENCRYPT-DECRYPT TEST:
         Dim ls_Text As String = "Příliš žluťoučký kůň úpěl ďábelské ódy." & vbCrLf & RandomString(50)
-        ' The fixed prefix plus CRLF is 56 UTF-8 bytes, leaving 61 of the 117-byte RSA limit for
+        ' The fixed prefix plus CRLF is 56 UTF-8 bytes, leaving 189 of the 245-byte RSA limit for
         ' the 50 random characters.
         Dim lo_Data() As Byte = System.Text.Encoding.UTF8.GetBytes(ls_Text)
         Dim lo_Encrypted() As Byte = RsaEncrypt(lo_Data, lo_PublicKey)

@@ -35,10 +35,12 @@ Public Module MHashing
     Private Function _MD5Hasher() As System.Security.Cryptography.MD5CryptoServiceProvider
         Dim ln_ManagedThreadId As Integer = Threading.Thread.CurrentThread.ManagedThreadId
         Dim lo_Hasher As System.Security.Cryptography.MD5CryptoServiceProvider = Nothing
-        If Not _MD5Hashers.TryGetValue(ln_ManagedThreadId, lo_Hasher) Then
-            lo_Hasher = New System.Security.Cryptography.MD5CryptoServiceProvider
-            _MD5Hashers(ln_ManagedThreadId) = lo_Hasher
-        End If
+        SyncLock _MD5Hashers
+            If Not _MD5Hashers.TryGetValue(ln_ManagedThreadId, lo_Hasher) Then
+                lo_Hasher = New System.Security.Cryptography.MD5CryptoServiceProvider
+                _MD5Hashers(ln_ManagedThreadId) = lo_Hasher
+            End If
+        End SyncLock
         Return lo_Hasher
     End Function
 

@@ -127,9 +127,9 @@ Module Tools
     Dim ln_IdxDot As Integer = lc_Result.IndexOf(".")
     Dim ln_IdxComa As Integer = lc_Result.IndexOf(",")
     ' A dot before a comma, as in "1.234,5", is taken as digit grouping rather than the decimal
-    ' point.
+    ' point, and dropped.
     If ln_IdxComa >= 0 And ln_IdxDot >= 0 And ln_IdxDot < ln_IdxComa Then
-      lc_Result = lc_Result.Replace(".", " ")
+      lc_Result = lc_Result.Replace(".", "")
     End If
     ' Formatting 1.1 yields "1.1" or "1,1"; index 1 is the current culture's decimal separator.
     Dim lc_DecimalSeparator As String = 1.1.ToString("N1").Substring(1, 1)

@@ -85,6 +85,11 @@ Public Class JobTests
     BM.Geocoding.ReverseGeocoding(StandInsUrl & "GeocodeService.svc", "key", New PointF(14.2863F, 48.306F), lc_Address, lc_Country)
     Assert.Equal("Linz, Hauptplatz 1", lc_Address)
     Assert.Equal("Österreich", lc_Country)
+    ' No result, and a service that fails: both give the unknown address instead of throwing or waiting forever.
+    BM.Geocoding.ReverseGeocoding(StandInsUrl & "GeocodeService.svc", "key", New PointF(0, 0), lc_Address, lc_Country)
+    Assert.Equal(BM.Geocoding.UnknownAddress, lc_Address)
+    BM.Geocoding.ReverseGeocoding(StandInsUrl & "Missing.svc", "key", New PointF(14.2863F, 48.306F), lc_Address, lc_Country)
+    Assert.Equal({BM.Geocoding.UnknownAddress, BM.Geocoding.UnknownCountry}, {lc_Address, lc_Country})
   End Sub
 
   <Fact>

@@ -37,6 +37,7 @@ Public Class RuleTests
     Assert.Equal(50.081, Tools.TextToDouble("50,081"))
     Assert.Equal(-14.5, Tools.TextToDouble("-14.5"))
     Assert.Equal(12345.6, Tools.TextToDouble("12 345,6 km"))
+    Assert.Equal(1234.5, Tools.TextToDouble("1.234,5"))
     Assert.Equal(0.0, Tools.TextToDouble("", fl_AllowEmpty:=True))
     Assert.Throws(Of FormatException)(Function() Tools.TextToDouble(""))
     Assert.Throws(Of FormatException)(Function() Tools.TextToDouble("12 km", fl_ThrowException:=True))
@@ -62,6 +63,11 @@ Public Class RuleTests
   <Fact>
   Public Sub EncryptionRoundTrips()
     MEncryption.RsaSelfTest()
+    Dim lo_PublicKey() As Byte = Nothing
+    Dim lo_PrivateKey() As Byte = Nothing
+    MEncryption.RsaGenerateRandomKeys(lo_PublicKey, lo_PrivateKey)
+    Dim lo_Message(199) As Byte
+    Assert.Equal(lo_Message, MEncryption.RsaDecrypt(MEncryption.RsaEncrypt(lo_Message, lo_PublicKey), lo_PrivateKey))
     Dim lo_Data(24999) As Byte
     Dim lo_Rnd As New Random(1)
     lo_Rnd.NextBytes(lo_Data)

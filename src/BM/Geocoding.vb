@@ -71,6 +71,7 @@ Module Geocoding
     Dim lo_Found As Boolean
     SyncLock _CACHE
       lo_Found = _CACHE.TryGetValue(lc_Key, lt_Value)
+      If lo_Found Then _CACHE_2ND += 1
     End SyncLock
     If lo_Found Then
       If fo_Callback IsNot Nothing Then fo_Callback.Invoke(fo_Context, fo_Point, lt_Value(0), lt_Value(1))
@@ -118,13 +119,14 @@ Module Geocoding
 
   ''' <summary>
   ''' Blocks until the answer arrives, then reads it from the cache filled by the completion
-  ''' handler.
+  ''' handler. An answer that was not cached (no result, or a failed request) gives "???".
   ''' </summary>
   Public Sub ReverseGeocoding(ByVal fc_ServiceUrl As String, ByVal fc_LicenceKey As String, ByVal fo_Point As System.Drawing.PointF, _
                               ByRef fc_Address As String, ByRef fc_Country As String)
     ReverseGeocodingAsync(fc_ServiceUrl, fc_LicenceKey, fo_Point, Nothing, Nothing, True)
     Dim lc_Key As String = CacheKey(fc_ServiceUrl, fc_LicenceKey, fo_Point)
-    Dim lt_Adr() As String = _CACHE(lc_Key)
+    Dim lt_Adr() As String = Nothing
+    If Not _CACHE.TryGetValue(lc_Key, lt_Adr) Then lt_Adr = New String() {UnknownAddress, UnknownCountry}
     fc_Address = lt_Adr(0)
     fc_Country = lt_Adr(1)
   End Sub
@@ -228,8 +230,10 @@ Module Geocoding
     Dim lc_ServiceUrl As String = CStr(lo_Args(6))
     Dim lc_LicenceKey As String = CStr(lo_Args(7))
 
-    Dim lt_Adr() As String = {Nothing, Nothing}
-    If ParseResponse(e.Result, lt_Adr(0), lt_Adr(1)) Then
+    ' A failed or cancelled request has no Result to read; like an empty answer it gives "???"
+    ' and is not cached, and the request still leaves the in-progress set.
+    Dim lt_Adr() As String = {UnknownAddress, UnknownCountry}
+    If e.Error Is Nothing AndAlso Not e.Cancelled AndAlso ParseResponse(e.Result, lt_Adr(0), lt_Adr(1)) Then
       SyncLock (_CACHE)
         _CACHE(lc_Key) = lt_Adr
       End SyncLock
