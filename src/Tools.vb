@@ -29,16 +29,13 @@ Module Tools
   ''' Finally block still closes whatever was opened.
   ''' </summary>
   Public Function DownloadUnicodeTextFileFromWeb(fc_URL As String) As String
-    Dim lo_T1 As DateTime = Date.Now
     Dim lo_WC As New WebClient()
     Dim lo_Stream As Stream = Nothing
     Dim lo_Reader As StreamReader = Nothing
     Try
       lo_Stream = lo_WC.OpenRead(fc_URL)
       lo_Reader = New StreamReader(lo_Stream, System.Text.Encoding.UTF8)
-      Dim lc_Result As String = lo_Reader.ReadToEnd()
-      Dim ln_T As Double = (Date.Now - lo_T1).TotalMilliseconds
-      Return lc_Result
+      Return lo_Reader.ReadToEnd()
     Finally
       If lo_Reader IsNot Nothing Then lo_Reader.Close()
       If lo_Stream IsNot Nothing Then lo_Stream.Close()
@@ -112,7 +109,7 @@ Module Tools
   Public Function TextToDouble(fc_Text As String, Optional fl_AllowEmpty As Boolean = False, Optional fl_ThrowException As Boolean = False) As Double
     Dim lc_Result As String = ""
     For li_A As Integer = 0 To fc_Text.Length - 1
-      If "01234567890,.-".Contains(fc_Text.Substring(li_A, 1)) Then
+      If "0123456789,.-".Contains(fc_Text.Substring(li_A, 1)) Then
         lc_Result &= fc_Text.Substring(li_A, 1)
       End If
     Next
