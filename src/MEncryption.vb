@@ -143,18 +143,16 @@ Public Module MEncryption
         lo_RSACryptoServiceProvider.ImportCspBlob(fo_PrivateKey)
         ' Signing and verifying must both hash with SHA-1 and pass the same Nothing identifier, or
         ' verification fails.
-        Dim lo_MessageHash() As Byte = (New SHA1Managed().ComputeHash(fo_Data))
-        Dim lor_SignatureHash() As Byte = lo_RSACryptoServiceProvider.SignHash(lo_MessageHash, Nothing)
-        Return lor_SignatureHash
+        Dim lo_MessageHash() As Byte = New SHA1Managed().ComputeHash(fo_Data)
+        Return lo_RSACryptoServiceProvider.SignHash(lo_MessageHash, Nothing)
     End Function
 
     ' RSA: Verifies the digital signature of fo_Data. fo_Signature is signature of fo_Data created with partner's private key.
     Public Function RsaVerifySignature(ByVal fo_Data() As Byte, ByVal fo_Signature() As Byte, ByVal fo_PublicKey() As Byte) As Boolean
         Dim lo_RSACryptoServiceProvider As New RSACryptoServiceProvider()
         lo_RSACryptoServiceProvider.ImportCspBlob(fo_PublicKey)
-        Dim lo_MessageHash() As Byte = (New SHA1Managed().ComputeHash(fo_Data))
-        Dim ln_Verified As Boolean = lo_RSACryptoServiceProvider.VerifyHash(lo_MessageHash, Nothing, fo_Signature)
-        Return ln_Verified
+        Dim lo_MessageHash() As Byte = New SHA1Managed().ComputeHash(fo_Data)
+        Return lo_RSACryptoServiceProvider.VerifyHash(lo_MessageHash, Nothing, fo_Signature)
     End Function
 
     Public Sub RsaSelfTest()
@@ -169,14 +167,14 @@ Public Module MEncryption
         Dim lo_Data() As Byte = System.Text.Encoding.UTF8.GetBytes(ls_Text)
         Dim lo_Encrypted() As Byte = RsaEncrypt(lo_Data, lo_PublicKey)
         Dim lo_Decrypted() As Byte = RsaDecrypt(lo_Encrypted, lo_PrivateKey)
-        Dim ls2_Text As String = System.Text.Encoding.UTF8.GetString(lo_Decrypted)
-        CTools.Assert(ls2_Text = ls_Text, "MEncryption.RsaSelfTest():A")
+        Dim ls_DecryptedText As String = System.Text.Encoding.UTF8.GetString(lo_Decrypted)
+        CTools.Assert(ls_DecryptedText = ls_Text, "MEncryption.RsaSelfTest():A")
 
         ' RSA SIGN-VERIFY TEST:
-        Dim lo3_Data(333) As Byte ' May have any length, 334 was chosen for testing purposes. :-) 
-        _Rnd.NextBytes(lo3_Data)
-        Dim lo_Signature() As Byte = RsaSign(lo3_Data, lo_PrivateKey)
-        CTools.Assert(RsaVerifySignature(lo3_Data, lo_Signature, lo_PublicKey), "MEncryption.RsaSelfTest():B")
+        Dim lo_SignedData(333) As Byte ' May have any length, 334 was chosen for testing purposes. :-) 
+        _Rnd.NextBytes(lo_SignedData)
+        Dim lo_Signature() As Byte = RsaSign(lo_SignedData, lo_PrivateKey)
+        CTools.Assert(RsaVerifySignature(lo_SignedData, lo_Signature, lo_PublicKey), "MEncryption.RsaSelfTest():B")
     End Sub
 
     Private Function RandomString(Optional ByVal fn_Length As Integer = 16) As String
