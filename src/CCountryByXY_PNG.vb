@@ -216,20 +216,19 @@ Public Class CPng
   End Sub
 
   Public Sub New(ByVal fc_Cesta As String)
-    Dim i_PalColor As Bitmap = CType(Image.FromFile(fc_Cesta), Bitmap)
-    Dim i_Bmp As Bitmap = i_PalColor
-    Dim i_BmpDate As Imaging.BitmapData = i_Bmp.LockBits(New Rectangle(0, 0, i_PalColor.Width, i_PalColor.Height), Imaging.ImageLockMode.ReadWrite, i_PalColor.PixelFormat)
-    Dim i_Ptr As IntPtr = i_BmpDate.Scan0
-    ReDim PixelYX(0 To i_PalColor.Height - 1)
-    For l_K As Integer = 0 To i_PalColor.Height - 1
-      ReDim PixelYX(l_K)(0 To i_PalColor.Width - 1)
+    Dim i_Bmp As Bitmap = CType(Image.FromFile(fc_Cesta), Bitmap)
+    Dim i_BmpData As Imaging.BitmapData = i_Bmp.LockBits(New Rectangle(0, 0, i_Bmp.Width, i_Bmp.Height), Imaging.ImageLockMode.ReadWrite, i_Bmp.PixelFormat)
+    Dim i_Ptr As IntPtr = i_BmpData.Scan0
+    ReDim PixelYX(0 To i_Bmp.Height - 1)
+    For l_K As Integer = 0 To i_Bmp.Height - 1
+      ReDim PixelYX(l_K)(0 To i_Bmp.Width - 1)
       ' Only Width bytes are copied per row, which assumes 8 bits per pixel. Rows advance by
       ' Stride because each row may carry padding.
-      Marshal.Copy(i_Ptr, PixelYX(l_K), 0, i_PalColor.Width)
-      i_Ptr = New IntPtr(i_Ptr.ToInt64 + i_BmpDate.Stride)
+      Marshal.Copy(i_Ptr, PixelYX(l_K), 0, i_Bmp.Width)
+      i_Ptr = New IntPtr(i_Ptr.ToInt64 + i_BmpData.Stride)
     Next l_K
-    i_PalColor.UnlockBits(i_BmpDate)
-    i_PalColor.Dispose()
+    i_Bmp.UnlockBits(i_BmpData)
+    i_Bmp.Dispose()
   End Sub
 
   Public Sub Save(ByVal fc_Cesta As String)
@@ -250,13 +249,13 @@ Public Class CPng
     i_Pp.Entries(254) = Color.FromArgb(254, 254, 254)
     i_Pp.Entries(255) = Color.Black
     i_Bmp.Palette = i_Pp
-    Dim i_BmpDate As Imaging.BitmapData = i_Bmp.LockBits(New Rectangle(0, 0, i_Bmp.Width, i_Bmp.Height), Imaging.ImageLockMode.ReadWrite, i_Bmp.PixelFormat)
-    Dim i_Ptr As IntPtr = i_BmpDate.Scan0
-    For l_K As Integer = 0 To i_BmpDate.Height - 1
+    Dim i_BmpData As Imaging.BitmapData = i_Bmp.LockBits(New Rectangle(0, 0, i_Bmp.Width, i_Bmp.Height), Imaging.ImageLockMode.ReadWrite, i_Bmp.PixelFormat)
+    Dim i_Ptr As IntPtr = i_BmpData.Scan0
+    For l_K As Integer = 0 To i_BmpData.Height - 1
       Marshal.Copy(PixelYX(l_K), 0, i_Ptr, i_Bmp.Width)
-      i_Ptr = New IntPtr(i_Ptr.ToInt64 + i_BmpDate.Stride)
+      i_Ptr = New IntPtr(i_Ptr.ToInt64 + i_BmpData.Stride)
     Next l_K
-    i_Bmp.UnlockBits(i_BmpDate)
+    i_Bmp.UnlockBits(i_BmpData)
     i_Bmp.Save(fc_Cesta)
     i_Bmp.Dispose()
   End Sub
