@@ -57,15 +57,15 @@ Public Class CCountryByXY_WS
   End Function
 
   Private Function _CountryByXY_internal(ByVal fo_Ps As System.Collections.Generic.IList(Of System.Drawing.PointF), ByVal fn_FromIndex As Integer, ByVal fn_Count As Integer) As String()
-    Dim i_X(0 To fn_Count - 1) As CountryByXYWS.PointF
+    Dim i_Points(0 To fn_Count - 1) As CountryByXYWS.PointF
     For l_I As Integer = 0 To fn_Count - 1
       Dim i_P As Drawing.PointF = fo_Ps(fn_FromIndex + l_I)
       Dim i_Pf As CountryByXYWS.PointF = New CountryByXYWS.PointF
       i_Pf.x = i_P.X
       i_Pf.y = i_P.Y
-      i_X(l_I) = i_Pf
+      i_Points(l_I) = i_Pf
     Next l_I
-    Return _WS.MultiPoint(_AuthToken(), i_X)
+    Return _WS.MultiPoint(_AuthToken(), i_Points)
   End Function
 
 End Class

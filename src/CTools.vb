@@ -18,14 +18,14 @@ Public Class CTools
   ''' decomposition, such as "ø", stay as they are. A Nothing input throws.
   ''' </summary>
   Public Shared Function OdstranDiakritiku(ByVal fc_Text As String) As String
-    Dim i_X As String = fc_Text.Normalize(System.Text.NormalizationForm.FormD)
-    Dim i_O As New Text.StringBuilder
-    For l_I As Integer = 0 To i_X.Length - 1
-      If Globalization.CharUnicodeInfo.GetUnicodeCategory(i_X(l_I)) <> Globalization.UnicodeCategory.NonSpacingMark Then
-        i_O.Append(i_X(l_I))
+    Dim i_Decomposed As String = fc_Text.Normalize(System.Text.NormalizationForm.FormD)
+    Dim i_Result As New Text.StringBuilder
+    For l_I As Integer = 0 To i_Decomposed.Length - 1
+      If Globalization.CharUnicodeInfo.GetUnicodeCategory(i_Decomposed(l_I)) <> Globalization.UnicodeCategory.NonSpacingMark Then
+        i_Result.Append(i_Decomposed(l_I))
       End If
     Next l_I
-    Return i_O.ToString
+    Return i_Result.ToString
   End Function
 
 End Class
