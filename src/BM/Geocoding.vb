@@ -61,7 +61,6 @@ Module Geocoding
     My.Application.DoEvents()
 
     Dim lc_RequestGuid As String = System.Guid.NewGuid().ToString()
-    Dim lc_Result As String = lc_RequestGuid
 
     ' Coordinates are rounded to 5 decimals, so 14.123456 and 14.123464 both give "14.12346" and
     ' share one entry. URL and key enter only as hash codes.
@@ -93,11 +92,11 @@ Module Geocoding
       ' The order of this state array must match the unpacking in
       ' GeocodeService_ReverseGeocodeCompleted.
       GetGeoCodeService(fc_ServiceUrl).ReverseGeocodeAsync(lo_ReverseGeocodeRequest, New Object() {lc_RequestGuid, lc_Key, _
-        fo_Callback, fo_Context, fo_Point, Now(), fc_ServiceUrl, fc_LicenceKey})
+        fo_Callback, fo_Context, fo_Point, Now()})
 
       If fl_WaitForCompletition Then WaitForCompletition(New String() {lc_RequestGuid})
     End If
-    Return lc_Result
+    Return lc_RequestGuid
   End Function
 
   ''' <summary>
@@ -160,7 +159,7 @@ Module Geocoding
     fc_Address = ""
     fc_Country = ""
     For I As Integer = 0 To fo_Resp.Results.Length - 1
-      If CInt(fo_Resp.Results(I).Confidence) <= CInt(lo_LeastConfidence) Then
+      If fo_Resp.Results(I).Confidence <= lo_LeastConfidence Then
         Dim lo_Match As Match
         Dim lc_Address As String = ""
         Dim lc_AddressLine As String = fo_Resp.Results(I).Address.AddressLine.Trim()
@@ -227,8 +226,6 @@ Module Geocoding
     Dim lo_Context As Object = lo_Args(3)
     Dim lo_Point As PointF = DirectCast(lo_Args(4), PointF)
     Dim lo_DT As DateTime = CDate(lo_Args(5))
-    Dim lc_ServiceUrl As String = CStr(lo_Args(6))
-    Dim lc_LicenceKey As String = CStr(lo_Args(7))
 
     ' A failed or cancelled request has no Result to read; like an empty answer it gives "???"
     ' and is not cached, and the request still leaves the in-progress set.
